@@ -57,7 +57,7 @@ Public Class FJalnoVikUpdate
             DeleteCUIX()
             'Delete the Vault tab
             'Declare registry keys strings
-            Dim JalnoVikVault As String = "JalnoVik Vault"
+            Dim JalnoVikVault As String = "HyDraw Vault"
             Dim VaultloaderADRS As String = "JalnoVikCAD VaultCommands"
             ' If the key cannot be opened this is Nothing, and GetSubKeyNames throws into the
             ' catch that shows the registry message.
@@ -67,19 +67,19 @@ Public Class FJalnoVikUpdate
                 'use LINQ to check if "vault tab" exists
                 Dim subkeys() As String = VaultKey.GetSubKeyNames
 
-                Dim result As Boolean = subkeys.Contains(JalnoVikVault)
+                Dim result As Boolean = subkeys.Contains(JalnoVikVault, StringComparer.OrdinalIgnoreCase)
 
                 ' Users are granted full control first. A failed grant is ignored because the
                 ' delete may still succeed with the current rights; if it does not, DeleteSubKey
                 ' throws to the outer catch.
                 If result Then
                     'ADD users full control.
-                    Dim security As RegistrySecurity = VaultKey.GetAccessControl(AccessControlSections.All)
 
                     Dim identity As New SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, Nothing)
                     Dim accessRule As RegistryAccessRule = New RegistryAccessRule(identity, RegistryRights.FullControl, InheritanceFlags.None, PropagationFlags.None, AccessControlType.Allow)
 
                     Try
+                        Dim security As RegistrySecurity = VaultKey.GetAccessControl(AccessControlSections.All)
                         security.AddAccessRule(accessRule)
                         VaultKey.SetAccessControl(security)
                     Catch ex As Exception
@@ -93,15 +93,15 @@ Public Class FJalnoVikUpdate
                 End If
 
                 ' Subkey names are read again after the tab was deleted.
-                Dim result2 As Boolean = VaultKey.GetSubKeyNames.Contains(VaultloaderADRS)
+                Dim result2 As Boolean = VaultKey.GetSubKeyNames.Contains(VaultloaderADRS, StringComparer.OrdinalIgnoreCase)
                 If result2 Then
                     'ADD users full control.
-                    Dim security As RegistrySecurity = VaultKey.GetAccessControl(AccessControlSections.All)
 
                     Dim identity As New SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, Nothing)
                     Dim accessRule As RegistryAccessRule = New RegistryAccessRule(identity, RegistryRights.FullControl, InheritanceFlags.None, PropagationFlags.None, AccessControlType.Allow)
 
                     Try
+                        Dim security As RegistrySecurity = VaultKey.GetAccessControl(AccessControlSections.All)
                         security.AddAccessRule(accessRule)
                         VaultKey.SetAccessControl(security)
                     Catch ex As Exception
@@ -162,7 +162,7 @@ Public Class FJalnoVikUpdate
         ' The caller is not told, so the registry steps still run.
         Try
             For Each folderPath In paths
-                Dim cuifile = Path.Combine(folderPath, "JalnoVikCADVault.cuix")
+                Dim cuifile = Path.Combine(folderPath, "HyDrawCADVault.cuix")
                 If File.Exists(cuifile) Then
                     File.Delete(cuifile)
                 End If
@@ -246,7 +246,7 @@ Public Class FJalnoVikUpdate
         iconpath = strInsPath
         ' iconpath keeps the install root, while strInsPath now points at the bin folder used by
         ' UnInstallUpdate and CheckSPInstalled.
-        strInsPath = strInsPath & "JalnoVik Bin\"
+        strInsPath = strInsPath & "HyDraw Bin\"
 
 
         ' Must run before checkVault, because it sets Vaultadrs, which checkVault opens.
@@ -274,13 +274,13 @@ Public Class FJalnoVikUpdate
     Private Function checkVault() As Boolean
         Try
             'Declare registry keys strings
-            Dim JalnoVikVault As String = "JalnoVik Vault"
+            Dim JalnoVikVault As String = "HyDraw Vault"
             Dim VaultKey As RegistryKey = OpenRegKey(Vaultadrs)
             'Try and get vault key
             'use LINQ to check if "vault tab" exists
             Dim subkeys() As String = VaultKey.GetSubKeyNames
 
-            Dim result As Boolean = subkeys.Contains(JalnoVikVault)
+            Dim result As Boolean = subkeys.Contains(JalnoVikVault, StringComparer.OrdinalIgnoreCase)
 
             Return result
         Catch ex As Exception

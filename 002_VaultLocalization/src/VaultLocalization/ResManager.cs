@@ -25,6 +25,8 @@ namespace VaultLocalization
             // The base name has to match the embedded resource's namespace and file name, or every
             // lookup fails and returns an empty string.
             m_resManager = new ResourceManager("VaultLocalization.HyDrawVaultLocalisation", GetType().Assembly);
+            // Callers ask for both "HydrawVault" and "HyDrawVault"; a resource file holds one of them.
+            m_resManager.IgnoreCase = true;
         }
 
         public CultureInfo GetCurrentCulture()
