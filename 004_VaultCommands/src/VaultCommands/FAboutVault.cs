@@ -253,7 +253,7 @@ namespace VaultCommands
             panelpicbox.Size = new Size(74, 64);
             panelpicbox.TabIndex = 2;
             // pictureBox1
-            pictureBox1.BackgroundImage = VaultCommands.Properties.Resources.Desktop_Icon_HyDraw_CAD_2022_Vault_64;
+            pictureBox1.BackgroundImage = global::VaultCommands.Properties.Resources.Desktop_Icon_HyDraw_CAD_2022_Vault_64;
             pictureBox1.BackgroundImageLayout = ImageLayout.Stretch;
             pictureBox1.Dock = DockStyle.Fill;
             pictureBox1.Location = new Point(10, 0);

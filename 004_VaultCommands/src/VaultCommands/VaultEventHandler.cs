@@ -11,7 +11,6 @@ using System.Linq;
 using System.Data;
 using System.Windows.Forms;
 
-using Autodesk.AutoCAD.EditorInput;
 using System.Security.Principal;
 using System.Security.Claims;
 using VaultAPI_Interface;
