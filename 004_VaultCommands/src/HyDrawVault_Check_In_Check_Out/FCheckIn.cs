@@ -49,19 +49,9 @@ namespace HyDrawVault_Check_In_Check_Out
                 else
                     AutodeskVault.CheckInFile(connection, fileIteration, path, txtComment.Text);
 
-                // The check-in left the local copy read-only: either check it out again or show
-                // the drawing read-only like the file on disk.
+                // The check-in left the local copy read-only; kept checked out, it is checked out again.
                 if (chkKeepCheckedOut.Checked)
-                {
                     VaultCommands.VaultCommands.HyDrawVaultCheckOut_ChangeInCheckInState();
-                }
-                else
-                {
-                    doc.CloseAndDiscard();
-                    Document newDocument = Application.DocumentManager.Open(path, true);
-                    Application.DocumentManager.MdiActiveDocument = newDocument;
-                    Application.DocumentManager.CurrentDocument = newDocument;
-                }
                 VaultEventHandler.UpdateUIforVault();
                 DialogResult = DialogResult.OK;
                 Close();
