@@ -243,7 +243,7 @@ Public Class FHyDrawUpdate
     ''' Opens keyAdrs under HKLM for read and write, or returns Nothing. When the full path is
     ''' missing, it moves the last segment into rmvdPart and retries with the parent. For example,
     ''' "A\B\C" with C missing gives rmvdPart "\C" and a retry on "A\B". Once an ancestor opens, the
-    ''' remaining segments are created beneath it.
+    ''' remaining segments are tried beneath it.
     ''' </summary>
     Private Function OpenRegKey(ByVal keyAdrs As String, Optional parentKey As Microsoft.Win32.RegistryKey = Nothing) As Microsoft.Win32.RegistryKey
         writeLog("Before OpenRegKey function")
@@ -287,7 +287,7 @@ Public Class FHyDrawUpdate
                 rmvdPart = If(rmvdPart.StartsWith("\"), rmvdPart.Remove(0, 1), rmvdPart)
 
                 If Not rmvdPart.Equals(String.Empty) Then
-                    Return keyEntry.CreateSubKey(rmvdPart)
+                    Return OpenRegKey(rmvdPart, keyEntry)
                 End If
             Else
                 Return keyEntry

@@ -1,6 +1,7 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using Microsoft.Win32;
 using Xunit;
 
@@ -15,6 +16,15 @@ public class JoinTests : IDisposable
     readonly string home = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
     readonly object location = Registry.LocalMachine.OpenSubKey(Uninstall)?.GetValue("InstallLocation");
     readonly object loader = Registry.LocalMachine.OpenSubKey(VaultKey)?.GetValue("LOADER");
+    readonly string[] made = new[] { Uninstall, VaultKey }.Select(HighestAbsent).Where(key => key != null).ToArray();
+
+    /// <summary>The highest absent key on the way to key, which registering and installing make; null when key exists.</summary>
+    static string HighestAbsent(string key)
+    {
+        if (Registry.LocalMachine.OpenSubKey(key) != null) return null;
+        string parent = key.Remove(Math.Max(key.LastIndexOf('\\'), 0));
+        return parent != "" && Registry.LocalMachine.OpenSubKey(parent) == null ? HighestAbsent(parent) : key;
+    }
 
     static string FindRoot(string folder)
     {
@@ -56,6 +66,7 @@ public class JoinTests : IDisposable
 
     public void Dispose()
     {
+        foreach (string key in made) Registry.LocalMachine.DeleteSubKeyTree(key, false);
         if (location != null) Registry.LocalMachine.CreateSubKey(Uninstall).SetValue("InstallLocation", location);
         if (loader != null) Registry.LocalMachine.CreateSubKey(VaultKey).SetValue("LOADER", loader);
         Directory.Delete(home, true);

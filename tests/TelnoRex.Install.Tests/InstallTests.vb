@@ -26,13 +26,15 @@ Public Class InstallTests
         Put(package & "/HyDrawBin/en-US/VaultCommands.resources.dll", "res")
         Put(package & "/CUI/TestVault.cuix", "cui")
         Registry.LocalMachine.DeleteSubKeyTree(Vault & "\Applications\HyDraw Vault", False)
+        ' The vault key that a CAD installation leaves.
+        Registry.LocalMachine.CreateSubKey(Vault & "\Applications").Close()
         Register(install, 1033)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         forms.ForEach(Sub(f) f.Dispose())
-        Restore(Uninstall, savedUninstall)
-        Restore(Vault, savedVault)
+        Restore(savedUninstall)
+        Restore(savedVault)
         Registry.Users.DeleteSubKeyTree(Sid, False)
         Directory.Delete(root, True)
         Directory.Delete(package, True)
@@ -90,14 +92,16 @@ Public Class InstallTests
     End Sub
 
     <Fact>
-    Public Sub SecondRun_KeepsBackupAndMakesMissingApplicationsPath()
+    Public Sub SecondRun_KeepsBackupAndSkipsRegistrationWithoutVaultPath()
         Answer(Sub() Run())
         Put(package & "/HyDrawCAD/Base.dll", "newer")
         Registry.LocalMachine.DeleteSubKeyTree(Vault, False)
-        Assert.Empty(Answer(Sub() Run()))
+        Dim form As Form = Nothing
+        Assert.Empty(Answer(Sub() form = Run()))
         Assert.Equal("newer", File.ReadAllText(install & "Base.dll"))
         Assert.Equal("old", File.ReadAllText(install & "VaultBackup/Base.dll"))
-        AssertRegistered()
+        Assert.True(form.Controls("Label3").Visible)
+        Assert.DoesNotContain(Save("SOFTWARE\VEST"), Function(e) e(0).EndsWith("\HyDraw Vault", StringComparison.OrdinalIgnoreCase))
     End Sub
 
     <Theory>

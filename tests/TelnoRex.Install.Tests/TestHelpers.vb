@@ -23,11 +23,19 @@ Module TestHelpers
         Return texts
     End Function
 
-    ''' <summary>Reads a key with its values and subkeys; an absent key gives an empty list.</summary>
+    ''' <summary>
+    ''' Reads a key with its values and subkeys. For an absent key it notes only its highest absent
+    ''' ancestor, which Restore then deletes.
+    ''' </summary>
     Function Save(path As String) As List(Of Object())
         Dim entries As New List(Of Object())
         Using key = Registry.LocalMachine.OpenSubKey(path)
-            If key Is Nothing Then Return entries
+            If key Is Nothing Then
+                Dim parent = path.Remove(Math.Max(path.LastIndexOf("\"), 0))
+                If parent <> "" AndAlso Registry.LocalMachine.OpenSubKey(parent) Is Nothing Then Return Save(parent)
+                entries.Add({path})
+                Return entries
+            End If
             entries.Add({path, Nothing})
             For Each name In key.GetValueNames : entries.Add({path, name, key.GetValue(name), key.GetValueKind(name)}) : Next
             For Each subName In key.GetSubKeyNames : entries.AddRange(Save(path & "\" & subName)) : Next
@@ -35,10 +43,10 @@ Module TestHelpers
         Return entries
     End Function
 
-    ''' <summary>Puts back a key as Save read it.</summary>
-    Sub Restore(path As String, entries As List(Of Object()))
-        Registry.LocalMachine.DeleteSubKeyTree(path, False)
-        For Each entry In entries
+    ''' <summary>Puts back what Save read: deletes the key it began at, then remakes what was there.</summary>
+    Sub Restore(entries As List(Of Object()))
+        Registry.LocalMachine.DeleteSubKeyTree(entries(0)(0), False)
+        For Each entry In entries.Where(Function(e) e.Length > 1)
             Using key = Registry.LocalMachine.CreateSubKey(entry(0))
                 If entry(1) IsNot Nothing Then key.SetValue(entry(1), entry(2), entry(3))
             End Using

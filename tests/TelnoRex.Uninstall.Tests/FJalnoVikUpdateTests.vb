@@ -14,6 +14,7 @@ Public Class FJalnoVikUpdateTests
     Private Const OtherProfile As String = "S-1-5-21-1004336348-1177238915-682003330-1001"
     Private ReadOnly root As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
     Private ReadOnly savedKeys As New Dictionary(Of String, Dictionary(Of String, Object))
+    Private ReadOnly madeKeys As New List(Of String)
     Private ReadOnly savedConfig As String = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
 
     Public Sub New()
@@ -21,6 +22,12 @@ Public Class FJalnoVikUpdateTests
             Using k = Registry.LocalMachine.OpenSubKey(key)
                 savedKeys(key) = k?.GetValueNames().ToDictionary(Function(n) n, Function(n) k.GetValue(n))
             End Using
+            ' The highest absent key on the way to an absent key is the one this test makes.
+            Dim made = key
+            Do While made.Contains("\") AndAlso Registry.LocalMachine.OpenSubKey(made.Remove(made.LastIndexOf("\"))) Is Nothing
+                made = made.Remove(made.LastIndexOf("\"))
+            Loop
+            If savedKeys(key) Is Nothing Then madeKeys.Add(made)
         Next
         Dim location = Path.Combine(root, "CAD") & Path.DirectorySeparatorChar
         Directory.CreateDirectory(location & "HyDraw Bin")
@@ -52,6 +59,7 @@ Public Class FJalnoVikUpdateTests
                 End Using
             End If
         Next
+        madeKeys.ForEach(Sub(k) Registry.LocalMachine.DeleteSubKeyTree(k, False))
         Registry.Users.DeleteSubKeyTree(OtherProfile, False)
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", savedConfig)
         Directory.Delete(root, True)
