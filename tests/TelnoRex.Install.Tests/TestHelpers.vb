@@ -1,7 +1,8 @@
 Imports System.Reflection
 
 ''' <summary>
-''' Answers the message boxes a test causes and saves/restores the HKLM keys the installer tests change.
+''' Answers the message boxes a test causes and saves/restores the HKLM keys that the installer and
+''' uninstaller tests change.
 ''' </summary>
 Module TestHelpers
     ''' <summary>

@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>
 ''' Drives the uninstaller's form as the program does, over an installation such as the installer
 ''' leaves: the registry written here, temp folders as install and support folders. What a test
@@ -13,22 +11,10 @@ Public Class FJalnoVikUpdateTests
     Private Const VaultLoader As String = "SOFTWARE\VEST\HyDraw\R2026\HyDraw-9101:409\Applications\JalnoVikCAD VaultCommands"
     Private Const OtherProfile As String = "S-1-5-21-1004336348-1177238915-682003330-1001"
     Private ReadOnly root As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-    Private ReadOnly savedKeys As New Dictionary(Of String, Dictionary(Of String, Object))
-    Private ReadOnly madeKeys As New List(Of String)
+    Private ReadOnly savedKeys As List(Of Object())() = {Save(UninstallEntry), Save(VaultTab), Save(VaultLoader)}
     Private ReadOnly savedConfig As String = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
 
     Public Sub New()
-        For Each key In {UninstallEntry, VaultTab, VaultLoader}
-            Using k = Registry.LocalMachine.OpenSubKey(key)
-                savedKeys(key) = k?.GetValueNames().ToDictionary(Function(n) n, Function(n) k.GetValue(n))
-            End Using
-            ' The highest absent key on the way to an absent key is the one this test makes.
-            Dim made = key
-            Do While made.Contains("\") AndAlso Registry.LocalMachine.OpenSubKey(made.Remove(made.LastIndexOf("\"))) Is Nothing
-                made = made.Remove(made.LastIndexOf("\"))
-            Loop
-            If savedKeys(key) Is Nothing Then madeKeys.Add(made)
-        Next
         Dim location = Path.Combine(root, "CAD") & Path.DirectorySeparatorChar
         Directory.CreateDirectory(location & "HyDraw Bin")
         Using k = Registry.LocalMachine.CreateSubKey(UninstallEntry)
@@ -49,17 +35,7 @@ Public Class FJalnoVikUpdateTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        For Each saved In savedKeys
-            Registry.LocalMachine.DeleteSubKeyTree(saved.Key, False)
-            If saved.Value IsNot Nothing Then
-                Using k = Registry.LocalMachine.CreateSubKey(saved.Key)
-                    For Each v In saved.Value
-                        k.SetValue(v.Key, v.Value)
-                    Next
-                End Using
-            End If
-        Next
-        madeKeys.ForEach(Sub(k) Registry.LocalMachine.DeleteSubKeyTree(k, False))
+        Array.ForEach(savedKeys, AddressOf Restore)
         Registry.Users.DeleteSubKeyTree(OtherProfile, False)
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", savedConfig)
         Directory.Delete(root, True)
@@ -76,10 +52,10 @@ Public Class FJalnoVikUpdateTests
             File.WriteAllText(f, "<CustomizationSection />")
         Next
         Using form As New FJalnoVikUpdate()
-            Assert.Empty(Answering(Sub()
-                                       form.Show()
-                                       CType(form.Controls("BtnNxt"), Button).PerformClick()
-                                   End Sub))
+            Assert.Empty(Answer(Sub()
+                                    form.Show()
+                                    CType(form.Controls("BtnNxt"), Button).PerformClick()
+                                End Sub))
             Assert.True(form.Controls("Label3").Visible)
             Assert.Equal("Finish", form.Controls("BtnFinish").Text)
         End Using
@@ -91,10 +67,10 @@ Public Class FJalnoVikUpdateTests
     <Fact>
     Public Sub NoClosesWithoutUninstalling()
         Using form As New FJalnoVikUpdate()
-            Assert.Empty(Answering(Sub()
-                                       form.Show()
-                                       CType(form.Controls("BtnFinish"), Button).PerformClick()
-                                   End Sub))
+            Assert.Empty(Answer(Sub()
+                                    form.Show()
+                                    CType(form.Controls("BtnFinish"), Button).PerformClick()
+                                End Sub))
             Assert.True(form.IsDisposed)
         End Using
         Assert.NotNull(Registry.LocalMachine.OpenSubKey(VaultTab))
@@ -113,26 +89,8 @@ Public Class FJalnoVikUpdateTests
             End Using
         End If
         Using form As New FJalnoVikUpdate()
-            Assert.Contains(message, Assert.Single(Answering(AddressOf form.Show)))
+            Assert.Contains(message, Assert.Single(Answer(AddressOf form.Show)))
             Assert.True(form.IsDisposed)
         End Using
     End Sub
-
-    ''' <summary>
-    ''' Runs action while a timer closes each message box it shows; returns the boxes' texts.
-    ''' </summary>
-    Private Shared Function Answering(action As Action) As List(Of String)
-        Dim texts As New List(Of String)
-        Using timer As New Timer With {.Interval = 50}
-            AddHandler timer.Tick, Sub()
-                                       For Each box In Application.OpenForms.OfType(Of Form).Where(Function(f) f.Visible AndAlso Not TypeOf f Is FJalnoVikUpdate).ToList()
-                                           texts.Add(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box))
-                                           box.Close()
-                                       Next
-                                   End Sub
-            timer.Start()
-            action()
-        End Using
-        Return texts
-    End Function
 End Class
