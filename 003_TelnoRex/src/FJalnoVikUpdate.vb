@@ -69,9 +69,9 @@ Public Class FJalnoVikUpdate
 
                 Dim result As Boolean = subkeys.Contains(JalnoVikVault, StringComparer.OrdinalIgnoreCase)
 
-                ' Users are granted full control first. A failed grant is ignored because the
-                ' delete may still succeed with the current rights; if it does not, DeleteSubKey
-                ' throws to the outer catch.
+                ' Users are granted full control first, until the registry steps end. A failed grant
+                ' is ignored because the delete may still succeed with the current rights; if it does
+                ' not, DeleteSubKey throws to the outer catch.
                 If result Then
                     'ADD users full control.
 
@@ -124,6 +124,9 @@ Public Class FJalnoVikUpdate
             Catch ex As Exception
                 MsgBox("Unable to modify registry. Please try again.", MsgBoxStyle.OkOnly, "Uninstall JalnoVik CAD Vault")
                 Return
+            Finally
+                ' The users' full control is taken off the machine-wide key again.
+                RemoveUsersRule(VaultKey)
             End Try
             ' Reached only if the registry steps did not throw. File deletion failures do not
             ' block success.
@@ -174,6 +177,22 @@ Public Class FJalnoVikUpdate
 
     End Sub
 
+    ''' <summary>
+    ''' Removes the users' full-control rule that UnInstallUpdate adds to key. A failure is ignored,
+    ''' as the grant's is.
+    ''' </summary>
+    Private Sub RemoveUsersRule(ByVal key As RegistryKey)
+        Dim identity As New SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, Nothing)
+        Dim accessRule As RegistryAccessRule = New RegistryAccessRule(identity, RegistryRights.FullControl, InheritanceFlags.None, PropagationFlags.None, AccessControlType.Allow)
+        Try
+            Dim security As RegistrySecurity = key.GetAccessControl(AccessControlSections.All)
+            security.RemoveAccessRuleSpecific(accessRule)
+            key.SetAccessControl(security)
+        Catch ex As Exception
+            'Don't need to do anything 
+        End Try
+    End Sub
+
     Public Shared Sub writeLog(ByVal ErrorMessage As String)
         Try
         Catch ex As Exception
@@ -190,6 +209,7 @@ Public Class FJalnoVikUpdate
         writeLog("Before OpenRegKey function")
         Try
             If IsNothing(parentKey) Then
+                rmvdPart = String.Empty
                 Dim viewType = If(Environment.Is64BitOperatingSystem, RegistryView.Registry64, RegistryView.Registry32)
                 parentKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, viewType)
             End If
@@ -211,8 +231,8 @@ Public Class FJalnoVikUpdate
                 ' Example: "A\B\C" gives subKey "C", keyAdrs "A\B" and rmvdPart "\C".
                 Dim subKey = keyAdrs.Split("\").Last
                 keyAdrs = keyAdrs.Replace("\" & subKey, String.Empty)
-                ' rmvdPart is a field and persists across calls, so a segment already recorded is
-                ' not prepended again.
+                ' rmvdPart is a field, cleared when a path is first asked for, and persists across
+                ' the recursive calls, so a segment already recorded is not prepended again.
                 If Not rmvdPart.Contains(subKey) Then
                     rmvdPart = "\" & subKey & rmvdPart
                 End If
@@ -223,7 +243,10 @@ Public Class FJalnoVikUpdate
                     rmvdPart = rmvdPart.Replace("\" & keyAdrs, String.Empty)
                     rmvdPart = If(rmvdPart.StartsWith("\"), rmvdPart.Remove(0, 1), rmvdPart)
                     If Not rmvdPart.Equals(String.Empty) Then
-                        Return OpenRegKey(rmvdPart, regBaseKey)
+                        ' The remainder is handed on and cleared, so it is applied only once.
+                        Dim remainder As String = rmvdPart
+                        rmvdPart = String.Empty
+                        Return OpenRegKey(remainder, regBaseKey)
                     End If
                 Else
                     Return regBaseKey
