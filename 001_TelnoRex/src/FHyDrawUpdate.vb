@@ -8,8 +8,8 @@ Public Class FHyDrawUpdate
     Private iconpath As String
     Public installsuccess As Boolean = False
     ''' <summary>
-    ''' Holds the missing tail of a registry path between recursive OpenRegKey calls; being a field,
-    ''' it keeps whatever an earlier call left in it.
+    ''' Holds the missing tail of a registry path between recursive OpenRegKey calls; it is cleared
+    ''' when a path is first asked for and once its remainder is handed on.
     ''' </summary>
     Private rmvdPart As String = String.Empty
 
@@ -110,12 +110,11 @@ Public Class FHyDrawUpdate
 
                 hydrawbin = hydrawbin & "\" & Language
                 If Directory.Exists(hydrawbin) Then
-                    ' From here strInsPath points to the language folder for the rest of this
-                    ' call, which is why the vault loader path below is rebuilt from RegFunctions.
-                    strInsPath = strInsPath & Language & "\"
+                    ' The language folder is kept apart, so strInsPath stays the bin folder for a retry.
+                    Dim languageFolder As String = strInsPath & Language & "\"
                     filelistdir = Directory.GetFiles(hydrawbin)
                     For index As Integer = 0 To filelistdir.Length - 1
-                        File.Copy(filelistdir(index), strInsPath & Dir(filelistdir(index), FileAttribute.Normal), True)
+                        File.Copy(filelistdir(index), languageFolder & Dir(filelistdir(index), FileAttribute.Normal), True)
                     Next
                 End If
             Catch ex As Exception
@@ -143,7 +142,7 @@ Public Class FHyDrawUpdate
             writeLog("End Regedit run")
             Try
                 Dim objFirstRegKey As String = Me.Vaultadrs & "\HyDrawCAD\Commands"
-                Dim objFirstKey As RegistryKey = Registry.LocalMachine.OpenSubKey(Me.Vaultadrs & "\HyDrawCAD\Commands", True)
+                Dim objFirstKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, If(Environment.Is64BitOperatingSystem, RegistryView.Registry64, RegistryView.Registry32)).OpenSubKey(Me.Vaultadrs & "\HyDrawCAD\Commands", True)
 
                 ' When the key is missing, objFirstKey is Nothing and GetValue throws; the catch
                 ' logs it and the update continues.
@@ -163,7 +162,7 @@ Public Class FHyDrawUpdate
             writeLog(Me.Vaultadrs)
             Try
                 ' An existing HyDraw Vault key is left untouched. If objKEY is Nothing, the
-                ' exception is swallowed and registration is skipped with no message.
+                ' registration fails with a message and the update is not reported as installed.
                 If Not objKEY.GetSubKeyNames.Contains(key_name) Then
                     Dim objVaultKey As RegistryKey = CType(objKEY.CreateSubKey(key_name), RegistryKey)
                     objVaultKey.SetValue("DESCRIPTION", "HyDraw Vault")
@@ -175,9 +174,10 @@ Public Class FHyDrawUpdate
                 End If
 
             Catch ex As Exception
+                MsgBox("Unable to modify registry. Please try again.", MsgBoxStyle.OkOnly, Me.Text)
+                Return
             End Try
             writeLog("After creating hydraw vault folder in registry")
-            ' Set even when the vault registration step was skipped.
             Me.installsuccess = True
         Catch ex As Exception
             MessageBox.Show("Please Close HyDrawCad." & ex.StackTrace)
@@ -255,6 +255,7 @@ Public Class FHyDrawUpdate
         '-------------------------------------------------------------------------------------
         Try
             If IsNothing(parentKey) Then
+                rmvdPart = String.Empty
                 ' On a 64-bit OS the 64-bit view is opened explicitly, so a 32-bit process is not
                 ' redirected to WOW6432Node.
                 Dim regView As RegistryView = If(Environment.Is64BitOperatingSystem, RegistryView.Registry64, RegistryView.Registry32)
@@ -287,7 +288,9 @@ Public Class FHyDrawUpdate
                 rmvdPart = If(rmvdPart.StartsWith("\"), rmvdPart.Remove(0, 1), rmvdPart)
 
                 If Not rmvdPart.Equals(String.Empty) Then
-                    Return OpenRegKey(rmvdPart, keyEntry)
+                    Dim remainder As String = rmvdPart
+                    rmvdPart = String.Empty
+                    Return OpenRegKey(remainder, keyEntry)
                 End If
             Else
                 Return keyEntry

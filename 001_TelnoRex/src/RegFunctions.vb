@@ -2,7 +2,7 @@ Imports System.Runtime.InteropServices
 Module RegFunctions
     ''' <summary>
     ''' Win32 predefined root handles written as signed 32-bit values, matching the Integer hKey
-    ''' parameters of the ANSI declarations.
+    ''' parameters of the ANSI read declarations; a handle parameter takes them sign-extended.
     ''' </summary>
     Public Const HKEY_CLASSES_ROOT As Integer = -2147483648
     Public Const HKEY_CURRENT_USER As Integer = -2147483647
@@ -26,14 +26,14 @@ Module RegFunctions
 
     Public Declare Function FindExecutable Lib "shell32.dll" Alias "FindExecutableA" (ByVal lpFile As String, ByVal lpDirectory As String, ByVal lpResult As String) As Integer
 
-    Public Declare Function RegSetValueEx Lib "advapi32" Alias "RegSetValueExA" (ByVal hKey As Integer, ByVal lpValueName As String, ByVal Reserved As Integer, ByVal dwType As Integer, ByVal szData As String, ByVal cbData As Integer) As Integer
+    Public Declare Function RegSetValueEx Lib "advapi32" Alias "RegSetValueExA" (ByVal hKey As IntPtr, ByVal lpValueName As String, ByVal Reserved As Integer, ByVal dwType As Integer, ByVal szData As String, ByVal cbData As Integer) As Integer
 
-    Public Declare Function RegCreateKeyEx Lib "advapi32.dll" Alias "RegCreateKeyExA" (ByVal hKey As Integer, ByVal lpSubKey As String, ByVal Reserved As Integer, ByVal lpClass As String,
+    Public Declare Function RegCreateKeyEx Lib "advapi32.dll" Alias "RegCreateKeyExA" (ByVal hKey As IntPtr, ByVal lpSubKey As String, ByVal Reserved As Integer, ByVal lpClass As String,
         ByVal dwOptions As Integer, ByVal samDesired As Integer,
-        ByRef lpSecurityAttributes As SECURITY_ATTRIBUTES, ByRef phkResult As Integer,
+        ByRef lpSecurityAttributes As SECURITY_ATTRIBUTES, ByRef phkResult As IntPtr,
         ByRef lpdwDisposition As Integer) As Integer
 
-    Public Declare Function RegCloseKey Lib "advapi32" Alias "RegCloseKey" (ByVal hKey As Integer) As Integer
+    Public Declare Function RegCloseKey Lib "advapi32" Alias "RegCloseKey" (ByVal hKey As IntPtr) As Integer
 
     Public Declare Function RegOpenKeyEx Lib "advapi32" Alias "RegOpenKeyExA" (ByVal hKey As Integer, ByVal lpSubKey As String, ByVal ulOptions As Integer, ByVal samDesired As Integer, ByRef phkResult As Integer) As Integer
 
@@ -41,7 +41,7 @@ Module RegFunctions
 
     Public Structure SECURITY_ATTRIBUTES
         Public nLength As Integer
-        Public lpSecurityDescriptor As Integer
+        Public lpSecurityDescriptor As IntPtr
         Public bInheritHandle As Boolean
     End Structure
     ''' <summary>
@@ -50,7 +50,7 @@ Module RegFunctions
     Public Sub SetRegValue(ByRef hKey As Integer, ByRef lpszSubKey As String, ByVal sName As String, ByVal sValue As String)
         Dim ret As Integer
         Dim lpdwDisposition As Integer
-        Dim hNewKey As Integer
+        Dim hNewKey As IntPtr
         Dim SA As SECURITY_ATTRIBUTES
         RegCreateKeyEx(hKey, lpszSubKey, 0, "", 0, KEY_ALL_ACCESS, SA, hNewKey, lpdwDisposition)
         ' The byte count adds one for the terminating null. The ANSI call uses one byte per

@@ -91,17 +91,27 @@ Public Class InstallTests
         Assert.Equal("Finish", form.Controls("BtnFinish").Text)
     End Sub
 
+    ''' <summary>A failed step leaves Next enabled; each retry after the user mends the cause goes on from there.</summary>
     <Fact>
-    Public Sub SecondRun_KeepsBackupAndSkipsRegistrationWithoutVaultPath()
+    Public Sub SecondRun_KeepsBackupAndRetriesFailedCopyAndRegistration()
         Answer(Sub() Run())
         Put(package & "/HyDrawCAD/Base.dll", "newer")
         Registry.LocalMachine.DeleteSubKeyTree(Vault, False)
+        Directory.Delete(install & "HyDraw Bin/en-US", True)
         Dim form As Form = Nothing
-        Assert.Empty(Answer(Sub() form = Run()))
+        Assert.Equal({"Unable to copy files. Close HyDraw CAD 2026 and try again."}, Answer(Sub() form = Run()))
         Assert.Equal("newer", File.ReadAllText(install & "Base.dll"))
         Assert.Equal("old", File.ReadAllText(install & "VaultBackup/Base.dll"))
-        Assert.True(form.Controls("Label3").Visible)
+        Dim nextButton = DirectCast(form.Controls("BtnNxt"), Button)
+        Directory.CreateDirectory(install & "HyDraw Bin/en-US")
+        Assert.Equal({"Unable to modify registry. Please try again."}, Answer(AddressOf nextButton.PerformClick))
+        Assert.Equal("res", File.ReadAllText(install & "HyDraw Bin/en-US/VaultCommands.resources.dll"))
+        Assert.False(form.Controls("Label3").Visible)
         Assert.DoesNotContain(Save("SOFTWARE\VEST"), Function(e) e(0).EndsWith("\HyDraw Vault", StringComparison.OrdinalIgnoreCase))
+        Registry.LocalMachine.CreateSubKey(Vault & "\Applications").Close()
+        Assert.Empty(Answer(AddressOf nextButton.PerformClick))
+        AssertRegistered()
+        Assert.True(form.Controls("Label3").Visible)
     End Sub
 
     <Theory>
