@@ -213,6 +213,20 @@ namespace VaultCommandsTests
         }
         #endregion
 
+        #region Events
+        /// <summary>
+        /// Takes out target's handlers of the host's application, document and ribbon events,
+        /// which would else follow the drawings of the later tests.
+        /// </summary>
+        protected static void Unhook(object target)
+        {
+            foreach (var source in new[] { Tuple.Create((object)null, typeof(Autodesk.AutoCAD.ApplicationServices.Core.Application)), Tuple.Create((object)Docs, typeof(DocumentCollection)), Tuple.Create((object)null, typeof(ComponentManager)) })
+                foreach (EventInfo e in source.Item2.GetEvents())
+                    foreach (Delegate d in ((Delegate)source.Item2.GetField(e.Name, BindingFlags.NonPublic | BindingFlags.Static | BindingFlags.Instance).GetValue(source.Item1))?.GetInvocationList() ?? new Delegate[0])
+                        if (d.Target == target) e.RemoveEventHandler(source.Item1, d);
+        }
+        #endregion
+
         #region Dialogs
         protected static T C<T>(Form form, string name) where T : Control => (T)form.Controls.Find(name, true).Single();
 

@@ -2,9 +2,11 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Text;
 using System.Windows.Forms;
 using Add_Change_Category;
+using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.DataManagement.Client.Framework.Vault.Currency.Entities;
 using HyDrawVault_Check_In_Check_Out;
@@ -16,6 +18,8 @@ using VaultAdd_Change_State;
 using VaultCommands;
 using VaultOpen;
 using Xunit;
+using Application = Autodesk.AutoCAD.ApplicationServices.Application;
+using Cmds = VaultCommands.VaultCommands;
 
 namespace VaultCommandsTests
 {
@@ -316,6 +320,47 @@ namespace VaultCommandsTests
             new VaultRibbon.Initialization().CreateRibbon();
             Assert.True(Tab.IsActive);
             Assert.Equal(States["LOGOUT"], Ribbon());
+        }
+
+        [Fact]
+        public void WorkspaceSwitch_KeepsSessionsLayout()
+        {
+            Open(Draw("Designs/w.dwg"));
+            LogIn();
+            // Hooked as Initialize hooks it; Initialize itself cannot run under Mono.
+            var init = new VaultRibbon.Initialization();
+            Autodesk.AutoCAD.ApplicationServices.Core.Application.SystemVariableChanged += (SystemVariableChangedEventHandler)Delegate.CreateDelegate(typeof(SystemVariableChangedEventHandler), init, "TrapWSCurrentChange");
+            object workspace = Application.GetSystemVariable("WSCURRENT");
+            try
+            {
+                Application.SetSystemVariable("WSCURRENT", "3D Modeling");
+            }
+            finally
+            {
+                Unhook(init);
+                Application.SetSystemVariable("WSCURRENT", workspace);
+            }
+            Assert.Equal(States["LOGIN"], Ribbon());
+        }
+
+        [Fact]
+        public void VaultEventHandler_MadeWithDrawingOpen_FollowsItsSaves()
+        {
+            LogIn();
+            Open(Add("Designs/h.dwg"), true);
+            Cmds.VaultCUI("LOGOUT");
+            // Made as when the plug-in loads with the drawing open.
+            var handler = new VaultEventHandler();
+            try
+            {
+                // As the host ends its QSAVE.
+                typeof(Document).GetMethod("RaiseCommandEnded", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(Doc, new object[] { "QSAVE" });
+            }
+            finally
+            {
+                Unhook(handler);
+            }
+            Assert.Equal(States["CHECKIN"], Ribbon());
         }
     }
 }

@@ -115,11 +115,13 @@ namespace VaultCommands
             {
                 if (CurrentForm != null)
                 {
-                    Graphics graphics = CurrentForm.CreateGraphics();
-					// Scales against the 96 DPI baseline using only the horizontal DPI for both
-					// axes: at 144 DPI, 490 becomes 735.
-					double dX = (double)graphics.DpiX / (double)96;
-					return Convert.ToInt32(Value * dX);
+                    using (Graphics graphics = CurrentForm.CreateGraphics())
+                    {
+                        // Scales against the 96 DPI baseline using only the horizontal DPI for
+                        // both axes: at 144 DPI, 490 becomes 735.
+                        double dX = (double)graphics.DpiX / (double)96;
+                        return Convert.ToInt32(Value * dX);
+                    }
 				}
 				else
                 {

@@ -158,8 +158,9 @@ namespace VaultCommands
                     VaultCUI("LOGOUT");
                 }                
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                MessageBox.Show(ex.Message, resmanager.GetString("HydrawVault"));
             }
         }
 
@@ -269,7 +270,11 @@ namespace VaultCommands
                                 return;
                             }
                         }
-                        catch { }
+                        catch (Exception ex)
+                        {
+                            MessageBox.Show(ex.Message, resmanager.GetString("HydrawVault"));
+                            return;
+                        }
                     }
                     else
                     {
@@ -347,12 +352,13 @@ namespace VaultCommands
                 localpath = localpath.Remove(localpath.Length - 1, 1);
             }
 
-            // The file counts as inside the working folder when its folder path contains the
-            // working folder path, subfolders included.
-            if (folderName.Contains(localpath))
+            // The file counts as inside the working folder when its folder path starts with the
+            // working folder path, in any case, subfolders included.
+            if (folderName.StartsWith(localpath, StringComparison.OrdinalIgnoreCase))
                 dwgInrootFolder = true;
 
-            // Wraps AutoCAD's main window so the forms below open as its children.
+            // Wraps AutoCAD's main window so the forms below open as its children; it is released
+            // once they are shown.
             IntPtr windowHandle = Autodesk.AutoCAD.ApplicationServices.Core.Application.MainWindow.Handle;
             NativeWindow window = new NativeWindow();
             window.AssignHandle(windowHandle);
@@ -412,13 +418,16 @@ namespace VaultCommands
             else if (SelectedFileInfo.IsLocked)
             {
                 MessageBox.Show(resmanager.GetString("FileIsLockedInTheVault"), resmanager.GetString("HydrawVault"));
+                window.ReleaseHandle();
                 return;
             }
             else
             {
                 MessageBox.Show(resmanager.GetString("FileIsAlreadyCheckedIntoTheVault"), resmanager.GetString("HydrawVault"));
+                window.ReleaseHandle();
                 return;
             }
+            window.ReleaseHandle();
         }
 
         /// <summary>
@@ -652,10 +661,8 @@ namespace VaultCommands
                 FileName = System.IO.Path.GetFileName(doc.Name);
                 folderName = System.IO.Path.GetDirectoryName(doc.Name);
             }
-            doc.CloseAndDiscard();
             using (doc.LockDocument(DocumentLockMode.ProtectedAutoWrite, null, null, false))
             {
-                doc.CloseAndDiscard();
                 // Clears read-only on the local file so that it can be reopened for editing.
                 File.SetAttributes(doc.Name, FileAttributes.Normal);
                 // Two Ctrl+C characters (char 3) cancel any running command other than "CD" before
@@ -1145,10 +1152,11 @@ namespace VaultCommands
                     frmChangeState = null;
                 }
             }
-            catch
+            catch (Exception ex)
             {
+                MessageBox.Show(ex.Message, resmanager.GetString("ChangeStateCAP"));
             }
-            // The ribbon is refreshed even when a check fails or an exception is swallowed.
+            // The ribbon is refreshed even when a check fails or an exception is shown.
             VaultEventHandler.UpdateUIforVault();
         }
 
@@ -1163,7 +1171,7 @@ namespace VaultCommands
         public void HyDrawVaultRevise()
         {
             // Revise: the file must be saved, be in the vault, be checked in and have its button
-            // enabled. Failures are swallowed.
+            // enabled. A failure is shown to the user.
             try
             {
                 if (m_connection == null)
@@ -1212,9 +1220,9 @@ namespace VaultCommands
                 frmrevise = null;
 
             }
-            catch
+            catch (Exception ex)
             {
-
+                MessageBox.Show(ex.Message, resmanager.GetString("Revise"));
             }
         }
 
@@ -1383,9 +1391,9 @@ namespace VaultCommands
                         MessageBox.Show(resmanager.GetString("TheActiveVaultHasNotBeenConfiguredWithRequiredIntegrationSettingsPleaseContactYourAdministrator"),resmanager.GetString("CreateRevisionTable"));
                     }
                 }
-                catch
+                catch (Exception ex)
                 {
-
+                    MessageBox.Show(ex.Message, resmanager.GetString("CreateRevisionTable"));
                 }
             }
             else
@@ -1406,7 +1414,7 @@ namespace VaultCommands
         [CommandMethod("VAULTHELP", CommandFlags.Session)]
         public void HyDrawVaultHelp()
         {
-            // Exceptions are rethrown, unlike in the other commands.
+            // A failure, such as an empty link, is shown to the user.
             try
             {
                 string URL = string.Empty;
@@ -1415,9 +1423,9 @@ namespace VaultCommands
                 //Show the User Manual
                 ProcessStart(URL);
             }
-            catch (Exception)
+            catch (Exception ex)
             {
-                throw;
+                MessageBox.Show(ex.Message, resmanager.GetString("HydrawVault"));
             }
         }
 
@@ -1599,7 +1607,9 @@ namespace VaultCommands
             RibbonControl lRibbonControl = ComponentManager.Ribbon;
             RibbonButton rbHydrawVault = null;
             mRT = lRibbonControl.FindTab(ribbonTabHydraw);
-            rbHydrawVault = (RibbonButton)mRT.FindItem(ButtonID);
+            // A tab that is not loaded leaves the button null.
+            if (mRT != null)
+                rbHydrawVault = (RibbonButton)mRT.FindItem(ButtonID);
 
             if (rbHydrawVault != null && rbHydrawVault.IsEnabled == true)
             {

@@ -51,7 +51,7 @@ namespace VaultCommands
                 docs.DocumentToBeDestroyed += new DocumentCollectionEventHandler(OnDocumentToBeDestroyed);
                 docs.DocumentToBeDeactivated += new DocumentCollectionEventHandler(OnDocumentToBeDeactivated);
 
-                if (oDocument != null)
+                if (docs.MdiActiveDocument != null)
                 {
                     oDocument = (Document)Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
 

@@ -69,8 +69,9 @@ namespace VaultRibbon
                     }
                 }
             }
-            catch (System.Exception)
+            catch (System.Exception ex)
             {
+                System.Windows.MessageBox.Show(ex.Message, resmanager.GetString("HydrawVault"));
             }
             finally
             {
@@ -90,15 +91,15 @@ namespace VaultRibbon
                 }
                 else
                 {
-                    // Event wiring touches the active document, so with no drawing open only the
-                    // vault event handler is created.
+                    // SetUINEvents touches the active document only when one is open, so the
+                    // events are wired with or without a drawing.
                     if (Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument != null)
                     {
                         SetUINEvents();
                     }
                     else
                     {
-                        VaultEHandler = new VaultEventHandler();
+                        SetUINEvents();
                     }
 
                     utility ut1 = new utility();
@@ -153,11 +154,12 @@ namespace VaultRibbon
         {
             try
             {
-                // Switching workspace rebuilds the ribbon, so the vault tab is reset to its
-                // logged-out state each time.
+                // Switching workspace rebuilds the ribbon, so the vault tab is reset and then
+                // set again for the session and the active drawing.
                 if (e.Name.Equals("WSCURRENT"))
                 {
                     CreateRibbon();
+                    VaultEventHandler.UpdateUIforVault();
                 }
             }
             catch
