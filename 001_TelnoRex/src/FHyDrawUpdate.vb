@@ -5,7 +5,7 @@ Imports Microsoft.Win32
 
 Public Class FHyDrawUpdate
     Private strInsPath As String
-    Private iconpath As String
+    Private installRoot As String
     Public installsuccess As Boolean = False
     ''' <summary>
     ''' Holds the missing tail of a registry path between recursive OpenRegKey calls; it is cleared
@@ -60,7 +60,6 @@ Public Class FHyDrawUpdate
     ''' </summary>
     Private Sub InstallUpdate()
         Try
-            Dim Installationpath As String = ""
             If Not Directory.Exists(strInsPath) Then
                 MsgBox("Please install HyDraw CAD 2026 and try again.", MsgBoxStyle.OkOnly, Me.Text)
                 Return
@@ -73,24 +72,24 @@ Public Class FHyDrawUpdate
 
             ' The backup folder is filled only on the run that creates it, so later updates never
             ' overwrite the originals saved the first time.
-            Dim vaultbackup As Object = Path.Combine(iconpath, "VaultBackup")
-            Dim boolval As Object = False
+            Dim vaultbackup As String = Path.Combine(installRoot, "VaultBackup")
+            Dim fillBackup As Boolean = False
             If Not Directory.Exists(vaultbackup) Then
-                boolval = True
+                fillBackup = True
                 Directory.CreateDirectory(vaultbackup)
             End If
             Try
                 For index As Integer = 0 To filelistdir.Length - 1
-                    If CBool(boolval) Then
-                        Dim objects As String = Path.Combine(iconpath, Path.GetFileName(filelistdir(index)))
-                        Dim x64 As String = Path.Combine(vaultbackup, Path.GetFileName(filelistdir(index)))
-                        If File.Exists(objects) Then
-                            File.Copy(objects, x64, True)
+                    If fillBackup Then
+                        Dim installedFile As String = Path.Combine(installRoot, Path.GetFileName(filelistdir(index)))
+                        Dim backupFile As String = Path.Combine(vaultbackup, Path.GetFileName(filelistdir(index)))
+                        If File.Exists(installedFile) Then
+                            File.Copy(installedFile, backupFile, True)
                         End If
                     End If
-                    ' Dir returns only the file name, which is appended directly, so iconpath must
+                    ' Dir returns only the file name, which is appended directly, so installRoot must
                     ' end with a backslash.
-                    File.Copy(filelistdir(index), iconpath & Dir(filelistdir(index), FileAttribute.Normal), True)
+                    File.Copy(filelistdir(index), installRoot & Dir(filelistdir(index), FileAttribute.Normal), True)
                 Next
             Catch ex As Exception
                 MsgBox("Unable to copy files. Close HyDraw CAD 2026 and try again.", MsgBoxStyle.OkOnly, Me.Text)
@@ -141,14 +140,14 @@ Public Class FHyDrawUpdate
             End If
             writeLog("End Regedit run")
             Try
-                Dim objFirstRegKey As String = Me.Vaultadrs & "\HyDrawCAD\Commands"
-                Dim objFirstKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, If(Environment.Is64BitOperatingSystem, RegistryView.Registry64, RegistryView.Registry32)).OpenSubKey(Me.Vaultadrs & "\HyDrawCAD\Commands", True)
+                Dim commandsKeyPath As String = Me.Vaultadrs & "\HyDrawCAD\Commands"
+                Dim commandsKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, If(Environment.Is64BitOperatingSystem, RegistryView.Registry64, RegistryView.Registry32)).OpenSubKey(commandsKeyPath, True)
 
-                ' When the key is missing, objFirstKey is Nothing and GetValue throws; the catch
+                ' When the key is missing, commandsKey is Nothing and GetValue throws; the catch
                 ' logs it and the update continues.
-                If objFirstKey.GetValue("ValutLogin") IsNot Nothing Then
-                    If objFirstKey IsNot Nothing Then
-                        objFirstKey.DeleteValue("ValutLogin")
+                If commandsKey.GetValue("ValutLogin") IsNot Nothing Then
+                    If commandsKey IsNot Nothing Then
+                        commandsKey.DeleteValue("ValutLogin")
                         writeLog("Delete hydraw")
                     End If
                 End If
@@ -164,7 +163,7 @@ Public Class FHyDrawUpdate
                 ' An existing HyDraw Vault key is left untouched. If objKEY is Nothing, the
                 ' registration fails with a message and the update is not reported as installed.
                 If Not objKEY.GetSubKeyNames.Contains(key_name) Then
-                    Dim objVaultKey As RegistryKey = CType(objKEY.CreateSubKey(key_name), RegistryKey)
+                    Dim objVaultKey As RegistryKey = objKEY.CreateSubKey(key_name)
                     objVaultKey.SetValue("DESCRIPTION", "HyDraw Vault")
                     objVaultKey.SetValue("LOADCTRLS", 2, RegistryValueKind.DWord)
                     strInsPath = RegFunctions.InstallationPath & "HyDraw Bin\"
@@ -192,13 +191,13 @@ Public Class FHyDrawUpdate
     ''' </summary>
     Private Sub CopyXMLFilesAndCUIX()
 
-        Dim UsersubkeyNames As Object = Registry.Users.GetSubKeyNames()
-        Dim SupportAdrsList As Object = New List(Of String)()
+        Dim UsersubkeyNames As String() = Registry.Users.GetSubKeyNames()
+        Dim SupportAdrsList As New List(Of String)()
 
-        For Each Sid As Object In UsersubkeyNames
-            Dim userSupportFolderAdrs As Object = TryCast(Registry.GetValue("HKEY_USERS\$SID$\Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders".Replace("$SID$", CStr(Sid)), "AppData", Nothing), String)
+        For Each Sid As String In UsersubkeyNames
+            Dim userSupportFolderAdrs As String = TryCast(Registry.GetValue("HKEY_USERS\$SID$\Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders".Replace("$SID$", Sid), "AppData", Nothing), String)
 
-            If Not String.IsNullOrWhiteSpace(CStr(userSupportFolderAdrs)) Then
+            If Not String.IsNullOrWhiteSpace(userSupportFolderAdrs) Then
                 SupportAdrsList.Add(userSupportFolderAdrs & Me.SupportAdrs)
             End If
         Next
@@ -207,7 +206,7 @@ Public Class FHyDrawUpdate
 
         ' Exact string comparison; stops the current user's folder being copied to twice when
         ' HKEY_USERS already listed it.
-        If Not SupportAdrsList.contains(SupportFolderAdrs) Then
+        If Not SupportAdrsList.Contains(SupportFolderAdrs) Then
             SupportAdrsList.Add(SupportFolderAdrs)
         End If
 
@@ -217,11 +216,11 @@ Public Class FHyDrawUpdate
             Dim filelistdir As String() = Directory.GetFiles(UpdatesCuiFileFolderPath)
 
             Try
-                For Each SupportAdrs As Object In SupportAdrsList
-                    If Directory.Exists(CStr(SupportAdrs)) Then
+                For Each supportFolder As String In SupportAdrsList
+                    If Directory.Exists(supportFolder) Then
                         For index As Integer = 0 To filelistdir.Length - 1
                             Try
-                                File.Copy(filelistdir(index), CStr(SupportAdrs & "\" & Dir(filelistdir(index), FileAttribute.Normal)), True)
+                                File.Copy(filelistdir(index), supportFolder & "\" & Dir(filelistdir(index), FileAttribute.Normal), True)
                             Catch
                             End Try
                         Next
@@ -303,7 +302,7 @@ Public Class FHyDrawUpdate
     End Function
 
     ''' <summary>
-    ''' iconpath is the installation root and strInsPath its HyDraw Bin folder; both rely on
+    ''' installRoot is the installation root and strInsPath its HyDraw Bin folder; both rely on
     ''' InstallationPath ending with a backslash. A "silent" argument, in any letter case, runs the
     ''' update without waiting for Next and closes the form, reporting failures only through message
     ''' boxes.
@@ -317,7 +316,7 @@ Public Class FHyDrawUpdate
 
             Me.Close()
         Else
-            iconpath = strInsPath
+            installRoot = strInsPath
             strInsPath = strInsPath & "HyDraw Bin\"
 
             If Not CheckHydrawLanguage() Then
@@ -352,16 +351,14 @@ Public Class FHyDrawUpdate
     Private Function CheckHydrawLanguage() As Boolean
         writeLog("Before CheckHydrawLanguage function")
         Try
-            Dim ENExists As Boolean = True
-
             If Not CheckHyDrawEN() Then
                 MsgBox("Unable to detect HyDraw CAD English version.", MsgBoxStyle.OkOnly, Me.Text)
                 CheckHydrawLanguage = False
                 Exit Function
             End If
-            Me.Vaultadrs = CStr(RegFunctions.vaultAdrs_EN)
-            Me.keyAdrs = CStr(RegFunctions.keyAdrs_EN)
-            Me.SupportAdrs = CStr(RegFunctions.SupportAdrs_EN)
+            Me.Vaultadrs = RegFunctions.vaultAdrs_EN
+            Me.keyAdrs = RegFunctions.keyAdrs_EN
+            Me.SupportAdrs = RegFunctions.SupportAdrs_EN
             Me.Language = "en-US"
             CheckHydrawLanguage = True
 
@@ -406,7 +403,7 @@ Public Class FHyDrawUpdate
     Private Function CheckHyDrawEN() As Boolean
         Try
 
-            Dim registryAdrs As String = CStr(RegFunctions.EnglishInstallationpath)
+            Dim registryAdrs As String = RegFunctions.EnglishInstallationpath
             Dim regLanguageCode As String = CStr(My.Computer.Registry.GetValue(registryAdrs, "Language", ""))
             If regLanguageCode.Contains("1033") Then Return True
         Catch
@@ -419,7 +416,7 @@ Public Class FHyDrawUpdate
     Private Function CheckHyDrawIT() As Boolean
         Try
 
-            Dim registryAdrs As String = CStr(RegFunctions.ItalianInstallationpath)
+            Dim registryAdrs As String = RegFunctions.ItalianInstallationpath
             Dim regLanguageCode As String = CStr(My.Computer.Registry.GetValue(registryAdrs, "Language", ""))
             If regLanguageCode.Contains("1040") Then Return True
         Catch

@@ -85,15 +85,15 @@ Error_Handler:
         GetRegValue = ""
     End Function
 
-    Public keyAdrs_EN = "Software\VEST\HyDraw\R2026\HyDraw-9101:409\HyDrawVariable" 'English adrress registry key
-    Public keyAdrs_IT = "Software\VEST\HyDraw\R2026\HyDraw-9101:410\HyDrawVariable" 'Italian adrress registry key
-    Public vaultAdrs_EN = "SOFTWARE\VEST\HyDraw\R2026\HyDraw-9101:409\Applications" 'English vault address for HyDraw CAD
-    Public vaultAdrs_IT = "Software\VEST\HyDraw\R2026\HyDraw-9101:410\Applications" 'Italian vault address for HyDraw CAD
-    Public SupportAdrs_EN = "\VEST\HyDraw CAD 2026\R2026\enu\Support\"
-    Public SupportAdrs_IT = "\VEST\HyDraw CAD 2026\R2026\ita\Support\"
-    Public EnglishInstallationpath = "HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\{DF9C639D-B1BD-48BC-8997-5F9891BE9A76}"
-    Public ItalianInstallationpath = "HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\{DF9C639D-B1BD-48BC-8997-5F9891BE9A76}"
-    Public LangaugeFormRegistry = ""
+    Public keyAdrs_EN As String = "Software\VEST\HyDraw\R2026\HyDraw-9101:409\HyDrawVariable" 'English adrress registry key
+    Public keyAdrs_IT As String = "Software\VEST\HyDraw\R2026\HyDraw-9101:410\HyDrawVariable" 'Italian adrress registry key
+    Public vaultAdrs_EN As String = "SOFTWARE\VEST\HyDraw\R2026\HyDraw-9101:409\Applications" 'English vault address for HyDraw CAD
+    Public vaultAdrs_IT As String = "Software\VEST\HyDraw\R2026\HyDraw-9101:410\Applications" 'Italian vault address for HyDraw CAD
+    Public SupportAdrs_EN As String = "\VEST\HyDraw CAD 2026\R2026\enu\Support\"
+    Public SupportAdrs_IT As String = "\VEST\HyDraw CAD 2026\R2026\ita\Support\"
+    Public EnglishInstallationpath As String = "HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\{DF9C639D-B1BD-48BC-8997-5F9891BE9A76}"
+    Public ItalianInstallationpath As String = "HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\{DF9C639D-B1BD-48BC-8997-5F9891BE9A76}"
+    Public LangaugeFormRegistry As String = ""
 
     ReadOnly Property is64BitProcess As Boolean
         Get

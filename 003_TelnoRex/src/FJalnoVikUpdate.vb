@@ -5,7 +5,7 @@ Imports System.Security.AccessControl
 Imports System.Security.Principal
 Public Class FJalnoVikUpdate
     Private strInsPath As String
-    Private iconpath As String
+    Private installRoot As String
     Public Uninstallsuccess As Boolean = False
     Private rmvdPart As String = String.Empty
     Dim Vaultadrs As String = String.Empty
@@ -67,12 +67,12 @@ Public Class FJalnoVikUpdate
                 'use LINQ to check if "vault tab" exists
                 Dim subkeys() As String = VaultKey.GetSubKeyNames
 
-                Dim result As Boolean = subkeys.Contains(JalnoVikVault, StringComparer.OrdinalIgnoreCase)
+                Dim vaultExists As Boolean = subkeys.Contains(JalnoVikVault, StringComparer.OrdinalIgnoreCase)
 
                 ' Users are granted full control first, until the registry steps end. A failed grant
                 ' is ignored because the delete may still succeed with the current rights; if it does
                 ' not, DeleteSubKey throws to the outer catch.
-                If result Then
+                If vaultExists Then
                     'ADD users full control.
 
                     Dim identity As New SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, Nothing)
@@ -93,8 +93,8 @@ Public Class FJalnoVikUpdate
                 End If
 
                 ' Subkey names are read again after the tab was deleted.
-                Dim result2 As Boolean = VaultKey.GetSubKeyNames.Contains(VaultloaderADRS, StringComparer.OrdinalIgnoreCase)
-                If result2 Then
+                Dim loaderExists As Boolean = VaultKey.GetSubKeyNames.Contains(VaultloaderADRS, StringComparer.OrdinalIgnoreCase)
+                If loaderExists Then
                     'ADD users full control.
 
                     Dim identity As New SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, Nothing)
@@ -109,11 +109,11 @@ Public Class FJalnoVikUpdate
                     End Try
 
 
-                    Dim VaultLoad = VaultKey.OpenSubKey(VaultloaderADRS, True)
+                    Dim loaderKey = VaultKey.OpenSubKey(VaultloaderADRS, True)
                     ' A missing LOADER value or key lands here and is not treated as an error.
                     Try
                         'disable services
-                        VaultLoad.DeleteValue("LOADER")
+                        loaderKey.DeleteValue("LOADER")
 
                     Catch ex As Exception
                         'This is fine. 
@@ -145,10 +145,10 @@ Public Class FJalnoVikUpdate
 
         Dim paths As New List(Of String)
         For Each User In userSID
-            Dim strSQLvaluename As String = "HKEY_USERS\$SID$\Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders"
-            Dim key = TryCast(Registry.GetValue(strSQLvaluename.Replace("$SID$", User), "AppData", Nothing), String)
-            If Not String.IsNullOrWhiteSpace(key) Then
-                paths.Add(key & SupportAdrs)
+            Dim shellFoldersKey As String = "HKEY_USERS\$SID$\Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders"
+            Dim appData = TryCast(Registry.GetValue(shellFoldersKey.Replace("$SID$", User), "AppData", Nothing), String)
+            If Not String.IsNullOrWhiteSpace(appData) Then
+                paths.Add(appData & SupportAdrs)
             End If
 
         Next
@@ -266,8 +266,8 @@ Public Class FJalnoVikUpdate
             Exit Sub
         End If
 
-        iconpath = strInsPath
-        ' iconpath keeps the install root, while strInsPath now points at the bin folder used by
+        installRoot = strInsPath
+        ' installRoot keeps the install root, while strInsPath now points at the bin folder used by
         ' UnInstallUpdate and CheckSPInstalled.
         strInsPath = strInsPath & "HyDraw Bin\"
 
@@ -303,9 +303,9 @@ Public Class FJalnoVikUpdate
             'use LINQ to check if "vault tab" exists
             Dim subkeys() As String = VaultKey.GetSubKeyNames
 
-            Dim result As Boolean = subkeys.Contains(JalnoVikVault, StringComparer.OrdinalIgnoreCase)
+            Dim vaultExists As Boolean = subkeys.Contains(JalnoVikVault, StringComparer.OrdinalIgnoreCase)
 
-            Return result
+            Return vaultExists
         Catch ex As Exception
             Return False
         End Try
@@ -314,8 +314,6 @@ Public Class FJalnoVikUpdate
     Private Function CheckJalnovikLanguage() As Boolean
         writeLog("Before CheckJalnovikLanguage function")
         Try
-            Dim english As Boolean = True
-
             If Not CheckJalnoVikEN() Then
                 MsgBox("Unable to detect JalnoVik CAD English version.", MsgBoxStyle.ApplicationModal, "Uninstall JalnoVik CAD Vault")
                 Return False
