@@ -132,28 +132,28 @@ namespace VaultLocalization
                             }
                             if (oToolStrip.Items[j] is ToolStripSplitButton)
                             {
-                                ToolStripSplitButton oSpitButton = (ToolStripSplitButton)oToolStrip.Items[j];
-                                strControlKey = mvarUtil.CreateKey(oSpitButton.Text);
+                                ToolStripSplitButton oSplitButton = (ToolStripSplitButton)oToolStrip.Items[j];
+                                strControlKey = mvarUtil.CreateKey(oSplitButton.Text);
                                 strHText = GetString(strControlKey);
                                 if (strHText != string.Empty)
-                                    oSpitButton.Text = strHText;
+                                    oSplitButton.Text = strHText;
 
-                                strToolTip = mvarUtil.CreateKey(oSpitButton.ToolTipText);
+                                strToolTip = mvarUtil.CreateKey(oSplitButton.ToolTipText);
                                 strHText = GetString(strToolTip);
                                 if (strHText != string.Empty)
-                                    oSpitButton.ToolTipText = strHText;
+                                    oSplitButton.ToolTipText = strHText;
 
-                                for (int k = 0; k <= oSpitButton.DropDownItems.Count - 1; k++)
+                                for (int k = 0; k <= oSplitButton.DropDownItems.Count - 1; k++)
                                 {
-                                    strControlKey = mvarUtil.CreateKey(oSpitButton.DropDownItems[k].Text);
+                                    strControlKey = mvarUtil.CreateKey(oSplitButton.DropDownItems[k].Text);
                                     strHText = GetString(strControlKey);
                                     if (strHText != string.Empty)
-                                        oSpitButton.DropDownItems[k].Text = strHText;
+                                        oSplitButton.DropDownItems[k].Text = strHText;
 
-                                    strToolTip = mvarUtil.CreateKey(oSpitButton.DropDownItems[k].ToolTipText);
+                                    strToolTip = mvarUtil.CreateKey(oSplitButton.DropDownItems[k].ToolTipText);
                                     strHText = GetString(strToolTip);
                                     if (strHText != string.Empty)
-                                        oSpitButton.DropDownItems[k].ToolTipText = strHText;
+                                        oSplitButton.DropDownItems[k].ToolTipText = strHText;
                                 }
                             }
                         }
@@ -175,22 +175,22 @@ namespace VaultLocalization
             // The ToolTip component is separate from the controls it covers, so tooltip text has
             // to be walked on its own pass.
             string strToolTip, strhText, strControlKey;
-            foreach (Control childControlt in controlscoll)
+            foreach (Control childControl in controlscoll)
             {
                 strToolTip = string.Empty;
                 // A failure on one control is swallowed, so the remaining siblings and children
                 // are still processed.
                 try
                 {
-                    if (oToolTip.GetToolTip(childControlt) != null)
+                    if (oToolTip.GetToolTip(childControl) != null)
                     {
-                        strToolTip = oToolTip.GetToolTip(childControlt);
+                        strToolTip = oToolTip.GetToolTip(childControl);
                         if (strToolTip.Trim() != string.Empty)
                         {
                             strControlKey = mvarUtil.CreateKey(strToolTip);
                             strhText = GetString(strControlKey);
                             if (strhText != string.Empty)
-                                oToolTip.SetToolTip(childControlt, strhText);
+                                oToolTip.SetToolTip(childControl, strhText);
                         }
                     }
                 }
@@ -199,8 +199,8 @@ namespace VaultLocalization
                 }
                 try
                 {
-                    if (childControlt.Controls.Count > 0)
-                        UpdateToolTipFromResourseFile(childControlt.Controls, ref oToolTip);
+                    if (childControl.Controls.Count > 0)
+                        UpdateToolTipFromResourseFile(childControl.Controls, ref oToolTip);
                 }
                 catch (Exception)
                 {
