@@ -50,15 +50,15 @@ namespace VaultCommandsTests
         }
 
         [Fact]
-        public void RibbonButtonVisible_FalseForDisabledOrMissingButton_CommandRefused()
+        public void RibbonButtonEnabled_FalseForDisabledOrMissingButton_CommandRefused()
         {
             LogIn();
             string a = Draw("Designs/a.dwg");
             Open(a);
-            Assert.True(Cmds.RibbonButtonVisible("ID_VAULTCHECKIN"));
-            Assert.False(Cmds.RibbonButtonVisible("ID_NOSUCH"));
+            Assert.True(Cmds.RibbonButtonEnabled("ID_VAULTCHECKIN"));
+            Assert.False(Cmds.RibbonButtonEnabled("ID_NOSUCH"));
             Tab.FindItem("ID_VAULTCHECKIN").IsEnabled = false;
-            Assert.False(Cmds.RibbonButtonVisible("ID_VAULTCHECKIN"));
+            Assert.False(Cmds.RibbonButtonEnabled("ID_VAULTCHECKIN"));
             Assert.Equal(new[] { "This action can not be performed." }, Run(Cmd.HyDrawVaultCheckIn));
             Assert.Null(It(a));
         }

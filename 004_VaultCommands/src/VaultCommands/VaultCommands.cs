@@ -216,7 +216,7 @@ namespace VaultCommands
 
             // The ribbon button's enabled state is the gate. A command typed at the prompt is
             // refused whenever the button is disabled.
-            if (RibbonButtonVisible("ID_VAULTCHECKIN") == false)
+            if (RibbonButtonEnabled("ID_VAULTCHECKIN") == false)
             {
                 MessageBox.Show(resmanager.GetString("ThisActionCanNotBePerformed"), resmanager.GetString("HydrawVault"));
                 return;
@@ -372,8 +372,7 @@ namespace VaultCommands
                 versioncount = 0;
                 if (!dwgInrootFolder)
                 {
-                    Dictionary<string, String> dictionary = new Dictionary<string, String>();
-                    dictionary = AutodeskVault.AddFolderInDictionaryforopen(1, m_connection);
+                    Dictionary<string, String> dictionary = AutodeskVault.AddFolderInDictionaryforopen(1, m_connection);
                     FAddNewFolder folderform = new FAddNewFolder(dwgInrootFolder, dictionary, m_connection, window);
                     // Shown modeless, unlike the check-in form, so this method returns while the
                     // folder form stays open.
@@ -523,7 +522,7 @@ namespace VaultCommands
                     MessageBox.Show(resmanager.GetString("FileIsLockedInTheVault"), resmanager.GetString("HydrawVault"));
                     return;
                 }
-                if (RibbonButtonVisible("ID_VAULTCHECKOUT") == false)
+                if (RibbonButtonEnabled("ID_VAULTCHECKOUT") == false)
                 {
                     MessageBox.Show(resmanager.GetString("ThisActionCanNotBePerformed"), resmanager.GetString("CheckOut"));
                     return;
@@ -592,7 +591,6 @@ namespace VaultCommands
                                     }
                                     File.Move(Path.Combine(folderName, "tempDXFVaultfile.dxf"), Path.Combine(folderName, FileName));
                                 }                                
-                                SelectedFileInfo = null;
                                 // The iteration is fetched again after the file on disk changed,
                                 // before the check-out.
                                 SelectedFileInfo = AutodeskVault.getFileIteration(folderName, FileName.Trim(), m_connection);
@@ -620,7 +618,6 @@ namespace VaultCommands
                         {
                             AcOpenDocument.CloseAndDiscard();
                             AcOpenDocument.Dispose();
-                            SelectedFileInfo = null;
                             SelectedFileInfo = AutodeskVault.getFileIteration(folderName, FileName.Trim(), m_connection);
                             AutodeskVault.checkoutfiles(m_connection, SelectedFileInfo, "");
                             Document newDocument = AcDocumentManager.Open(localPath, false);
@@ -729,8 +726,7 @@ namespace VaultCommands
                 try
                 {
                     Checksum chk = new Checksum();
-                    int checkin_checksum = 0;
-                    checkin_checksum = chk.CalcCRC32(localpath);
+                    int checkin_checksum = chk.CalcCRC32(localpath);
                     if (SelectedFileInfo.Checksum == checkin_checksum)
                     {
                         IsFileSame = true;
@@ -754,7 +750,7 @@ namespace VaultCommands
                     if (dlgResult == DialogResult.Yes)
                     {
 
-                        Autodesk.Connectivity.WebServices.File file = AutodeskVault.UndoCheckOut(m_connection, SelectedFileInfo, true);
+                        AutodeskVault.UndoCheckOut(m_connection, SelectedFileInfo, true);
 
                         CloseCurrent_And_OpenLatestVaultFile(doc);
                     }
@@ -762,7 +758,7 @@ namespace VaultCommands
                     else if (dlgResult == DialogResult.No)
                     {
                         {
-                            Autodesk.Connectivity.WebServices.File file = AutodeskVault.UndoCheckOut(m_connection, SelectedFileInfo, false);
+                            AutodeskVault.UndoCheckOut(m_connection, SelectedFileInfo, false);
                             if (System.IO.Path.GetExtension(doc.Name) == ".dxf")
                             {
                                 doc.Database.DxfOut(System.IO.Path.GetDirectoryName(doc.Name) + "\\tempDXFVaultfile.dxf", 16, DwgVersion.Current);
@@ -779,7 +775,7 @@ namespace VaultCommands
                 {
                     // Nothing changed locally: release the check-out and reload the vault copy
                     // read-only.
-                    Autodesk.Connectivity.WebServices.File file = AutodeskVault.UndoCheckOut(m_connection, SelectedFileInfo, false);
+                    AutodeskVault.UndoCheckOut(m_connection, SelectedFileInfo, false);
 
                     CloseCurrent_And_OpenLatestVaultFile(doc);
 
@@ -841,7 +837,7 @@ namespace VaultCommands
                 MessageBox.Show(resmanager.GetString("FileNotFoundInVault"), resmanager.GetString("FileStatus"));
                 return;
             }
-            else if (!RibbonButtonVisible("ID_VAULTREFRESH"))
+            else if (!RibbonButtonEnabled("ID_VAULTREFRESH"))
             {
                 MessageBox.Show(resmanager.GetString("ThisActionCanNotBePerformed"), "Refresh");
                 return;
@@ -873,23 +869,23 @@ namespace VaultCommands
             else
                 AutodeskVault.Downloadfiles(m_connection, targetfileiteration);
 
-            Document ST;
+            Document reopened;
 
             // Checked out on this machine opens writable. Otherwise the file is marked read-only
             // and opened read-only.
             if (SelectedFileInfo.CheckedOutMachine == Environment.MachineName)
             {
                 File.SetAttributes(openFileName, FileAttributes.Normal);
-                ST = Application.DocumentManager.Open(openFileName,false);
+                reopened = Application.DocumentManager.Open(openFileName,false);
             }
             else
             {
                 File.SetAttributes(openFileName, FileAttributes.ReadOnly);
-                ST = Application.DocumentManager.Open(openFileName,true);
+                reopened = Application.DocumentManager.Open(openFileName,true);
             }
 
-            docMain.MdiActiveDocument = ST;
-            docMain.CurrentDocument = ST;
+            docMain.MdiActiveDocument = reopened;
+            docMain.CurrentDocument = reopened;
             VaultEventHandler.UpdateUIforVault();
         }
 
@@ -912,10 +908,8 @@ namespace VaultCommands
             }
             log("login success");
             System.Diagnostics.Stopwatch s1 = System.Diagnostics.Stopwatch.StartNew();
-            Dictionary<string, String> dictionary = new Dictionary<string, String>();
-
             // The folder tree is built before the dialog opens, and its time is measured.
-            dictionary = AutodeskVault.AddFolderInDictionaryforopen(1, m_connection);
+            Dictionary<string, String> dictionary = AutodeskVault.AddFolderInDictionaryforopen(1, m_connection);
             s1.Stop();
 
             log("FolderTime :- " + s1.ElapsedMilliseconds.ToString());
@@ -1066,7 +1060,7 @@ namespace VaultCommands
                     VaultEventHandler.UpdateUIforVault();
                     return;
                 }
-                else if (RibbonButtonVisible("ID_VAULTCHANGECATEGORY") == false)
+                else if (RibbonButtonEnabled("ID_VAULTCHANGECATEGORY") == false)
                 {
                     MessageBox.Show(resmanager.GetString("ThisActionCanNotBePerformed"), resmanager.GetString("ChangeCategory"));
                     return;
@@ -1141,7 +1135,7 @@ namespace VaultCommands
                         }
                     }
 
-                    if (RibbonButtonVisible("ID_VAULTCHANGESTATE") == false)
+                    if (RibbonButtonEnabled("ID_VAULTCHANGESTATE") == false)
                     {
                         MessageBox.Show(resmanager.GetString("ThisActionCanNotBePerformed"), resmanager.GetString("ChangeStateCAP"));
                         return;
@@ -1206,7 +1200,7 @@ namespace VaultCommands
                     MessageBox.Show(resmanager.GetString("CannotExecuteTheOperationWhenFileIsInCheckOutState"), resmanager.GetString("Revise"));
                     return;
                 }
-                else if (RibbonButtonVisible("ID_VAULTREVISE") == false)
+                else if (RibbonButtonEnabled("ID_VAULTREVISE") == false)
                 {
                     MessageBox.Show(resmanager.GetString("ThisActionCanNotBePerformed"), resmanager.GetString("Revise"));
                     return;
@@ -1240,7 +1234,7 @@ namespace VaultCommands
                 {
                     if (login(true) == false) return;
                 }
-                if (RibbonButtonVisible("ID_VAULTGETREVISION") == false)
+                if (RibbonButtonEnabled("ID_VAULTGETREVISION") == false)
                 {
                     MessageBox.Show(resmanager.GetString("ThisActionCanNotBePerformed"), resmanager.GetString("HyDrawVault"));
                     return;
@@ -1600,18 +1594,18 @@ namespace VaultCommands
         /// True only when the button exists and is enabled. Commands use this as their permission
         /// check.
         /// </summary>
-        public static bool RibbonButtonVisible(string ButtonID)
+        public static bool RibbonButtonEnabled(string ButtonID)
         {
             string ribbonTabHydraw = "VAULT_CUI.RBNU_240_789FF";
-            RibbonTab mRT;
-            RibbonControl lRibbonControl = ComponentManager.Ribbon;
-            RibbonButton rbHydrawVault = null;
-            mRT = lRibbonControl.FindTab(ribbonTabHydraw);
+            RibbonTab vaultTab;
+            RibbonControl ribbon = ComponentManager.Ribbon;
+            RibbonButton button = null;
+            vaultTab = ribbon.FindTab(ribbonTabHydraw);
             // A tab that is not loaded leaves the button null.
-            if (mRT != null)
-                rbHydrawVault = (RibbonButton)mRT.FindItem(ButtonID);
+            if (vaultTab != null)
+                button = (RibbonButton)vaultTab.FindItem(ButtonID);
 
-            if (rbHydrawVault != null && rbHydrawVault.IsEnabled == true)
+            if (button != null && button.IsEnabled == true)
             {
                 return true;
             }
@@ -1631,28 +1625,28 @@ namespace VaultCommands
             string ribbonTabHydraw = "VAULT_CUI.RBNU_240_789FF";
             string ribbonPanelHydrawVaultLogIn = "RBNU_240_84CD8";
 
-            RibbonTab mRT;
-            RibbonControl lRibbonControl = ComponentManager.Ribbon;
-            mRT = lRibbonControl.FindTab(ribbonTabHydraw);
+            RibbonTab vaultTab;
+            RibbonControl ribbon = ComponentManager.Ribbon;
+            vaultTab = ribbon.FindTab(ribbonTabHydraw);
             // Does nothing when the tab is not loaded.
-            if (mRT != null)
+            if (vaultTab != null)
             {
-                RibbonButton rbHydrawVaultLogin = (RibbonButton)mRT.FindItem("ID_VALUTLOGIN");
-                RibbonButton rbHydrawVaultLogout = (RibbonButton)mRT.FindItem("ID_VAULTLOGOUT");
-                RibbonButton rbHydrawVaultOpen = (RibbonButton)mRT.FindItem("ID_VAULTOPEN");
-                RibbonButton rbHydrawVaultRefresh = (RibbonButton)mRT.FindItem("ID_VAULTREFRESH");
+                RibbonButton rbHydrawVaultLogin = (RibbonButton)vaultTab.FindItem("ID_VALUTLOGIN");
+                RibbonButton rbHydrawVaultLogout = (RibbonButton)vaultTab.FindItem("ID_VAULTLOGOUT");
+                RibbonButton rbHydrawVaultOpen = (RibbonButton)vaultTab.FindItem("ID_VAULTOPEN");
+                RibbonButton rbHydrawVaultRefresh = (RibbonButton)vaultTab.FindItem("ID_VAULTREFRESH");
 
-                RibbonButton rbHydrawVaultCheckIn = (RibbonButton)mRT.FindItem("ID_VAULTCHECKIN");
-                RibbonButton rbHydrawVaultCheckOut = (RibbonButton)mRT.FindItem("ID_VAULTCHECKOUT");
-                RibbonButton rbHydrawVaultUndoCheckOut = (RibbonButton)mRT.FindItem("ID_VAULTUNDOCHECKOUT");
+                RibbonButton rbHydrawVaultCheckIn = (RibbonButton)vaultTab.FindItem("ID_VAULTCHECKIN");
+                RibbonButton rbHydrawVaultCheckOut = (RibbonButton)vaultTab.FindItem("ID_VAULTCHECKOUT");
+                RibbonButton rbHydrawVaultUndoCheckOut = (RibbonButton)vaultTab.FindItem("ID_VAULTUNDOCHECKOUT");
 
-                RibbonPanel rbHydrawVaultLogInPanel = mRT.FindPanel(ribbonPanelHydrawVaultLogIn);
-                RibbonButton rbHydrawVaultChangeCategory = (RibbonButton)mRT.FindItem("ID_VAULTCHANGECATEGORY");
-                RibbonButton rbHydrawVaultChangeState = (RibbonButton)mRT.FindItem("ID_VAULTCHANGESTATE");
-                RibbonButton rbHydrawVaultGetRevision = (RibbonButton)mRT.FindItem("ID_VAULTGETREVISION");
-                RibbonButton rbHydrawVaultRevise = (RibbonButton)mRT.FindItem("ID_VAULTREVISE");
-                RibbonButton rbHydrawVaultRevisionTable = (RibbonButton)mRT.FindItem("ID_VAULTREVISIONTABLE");
-                RibbonButton rbHydrawVaultOptions = (RibbonButton)mRT.FindItem("ID_VAULTOPTIONS");
+                RibbonPanel rbHydrawVaultLogInPanel = vaultTab.FindPanel(ribbonPanelHydrawVaultLogIn);
+                RibbonButton rbHydrawVaultChangeCategory = (RibbonButton)vaultTab.FindItem("ID_VAULTCHANGECATEGORY");
+                RibbonButton rbHydrawVaultChangeState = (RibbonButton)vaultTab.FindItem("ID_VAULTCHANGESTATE");
+                RibbonButton rbHydrawVaultGetRevision = (RibbonButton)vaultTab.FindItem("ID_VAULTGETREVISION");
+                RibbonButton rbHydrawVaultRevise = (RibbonButton)vaultTab.FindItem("ID_VAULTREVISE");
+                RibbonButton rbHydrawVaultRevisionTable = (RibbonButton)vaultTab.FindItem("ID_VAULTREVISIONTABLE");
+                RibbonButton rbHydrawVaultOptions = (RibbonButton)vaultTab.FindItem("ID_VAULTOPTIONS");
                 switch (command)
                 {
                     case "LOGIN":
