@@ -27,7 +27,7 @@ namespace VaultRibbon
     {
         private VaultEventHandler VaultEHandler;
         ResManager resmanager = new ResManager();
-        private static RibbonControl ribCntrl = ComponentManager.Ribbon;
+        private static RibbonControl ribbonControl = ComponentManager.Ribbon;
 
         public void Initialize()
         {
@@ -36,36 +36,36 @@ namespace VaultRibbon
             {
                 ut = new utility();
 
-                string strtoolname = ((System.String)Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("MENUNAME")).ToString() + ".cuix";
+                string mainMenuFile = Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("MENUNAME").ToString() + ".cuix";
 
                 // The main menu file is opened read-only so its file name and partial-menu list
                 // can be read without changing it.
-                CustomizationSection csTools = new CustomizationSection(strtoolname, false);
+                CustomizationSection mainMenu = new CustomizationSection(mainMenuFile, false);
 
                 // Removing the base name leaves only the folder of the main menu file, so the
                 // vault menu file is looked for beside it.
-                string cuibasename = strtoolname.Replace(csTools.CUIFileBaseName + ".cuix", "");
+                string menuFolder = mainMenuFile.Replace(mainMenu.CUIFileBaseName + ".cuix", "");
 
-                PartialCuiFileCollection partailcuicoll = csTools.PartialCuiFiles;
+                PartialCuiFileCollection partialMenus = mainMenu.PartialCuiFiles;
 
-                string fn = cuibasename + "HyDrawCADVault.cuix";
+                string vaultMenuFile = menuFolder + "HyDrawCADVault.cuix";
 
-                if (!File.Exists(fn))
+                if (!File.Exists(vaultMenuFile))
                 {
-                    System.Windows.MessageBox.Show(resmanager.GetString("HyDrawCADVaultCuixFileDoesNotExistAtTheLocation") + " : " + fn, resmanager.GetString("HydrawVault"));
+                    System.Windows.MessageBox.Show(resmanager.GetString("HyDrawCADVaultCuixFileDoesNotExistAtTheLocation") + " : " + vaultMenuFile, resmanager.GetString("HydrawVault"));
                 }
                 else
                 {
                     // A partial menu that is already listed is unloaded and loaded again so
                     // AutoCAD builds its ribbon from the current file contents.
-                    if (partailcuicoll.Contains(fn))
+                    if (partialMenus.Contains(vaultMenuFile))
                     {
-                        AcAp.UnloadPartialMenu(fn);
-                        AcAp.LoadPartialMenu(fn);
+                        AcAp.UnloadPartialMenu(vaultMenuFile);
+                        AcAp.LoadPartialMenu(vaultMenuFile);
                     }
-                    else if (!partailcuicoll.Contains(fn))
+                    else if (!partialMenus.Contains(vaultMenuFile))
                     {
-                        AcAp.LoadPartialMenu(fn);
+                        AcAp.LoadPartialMenu(vaultMenuFile);
                     }
                 }
             }
@@ -119,7 +119,7 @@ namespace VaultRibbon
         {
             try
             {
-                ribCntrl = ComponentManager.Ribbon;
+                ribbonControl = ComponentManager.Ribbon;
                 if (Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument != null)
                 {
                     // PushDbmod and PopDbmod wrap the event hookup so the active drawing is not
@@ -240,7 +240,7 @@ namespace VaultRibbon
         private void ReArrangeVaultRibbon()
         {
             RibbonTab rTabVault = null;
-            rTabVault = ribCntrl.Tabs[0];
+            rTabVault = ribbonControl.Tabs[0];
             rTabVault.IsActive = true;
         }
 
@@ -254,14 +254,14 @@ namespace VaultRibbon
                 string vaultRibbonTabID = "VAULT_CUI.RBNU_240_789FF";
                 RibbonTab rTabVault = null;
 
-                rTabVault = ribCntrl.FindTab(vaultRibbonTabID);
+                rTabVault = ribbonControl.FindTab(vaultRibbonTabID);
                 // Activating the tab makes sure its items are created before FindItem looks them
                 // up.
                 if (!rTabVault.IsActive)
                 {
                     rTabVault.IsActive = true;
                 }
-                rTabVault = ribCntrl.FindTab(vaultRibbonTabID);
+                rTabVault = ribbonControl.FindTab(vaultRibbonTabID);
                 RibbonPanel vaultRibbonPanel = rTabVault.FindPanel(vaultRibbonPanelID);
 
                 // Each cast assumes the menu defines these IDs as ribbon buttons; a missing ID
@@ -316,7 +316,7 @@ namespace VaultRibbon
                 {
                     RibbonTab rTab = null;
 
-                    rTab = ribCntrl.FindTab("VAULT_CUI.RBNU_240_789FF");
+                    rTab = ribbonControl.FindTab("VAULT_CUI.RBNU_240_789FF");
 
                     if (rTab.IsActive)
                     {
