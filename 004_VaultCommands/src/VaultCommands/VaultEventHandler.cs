@@ -53,7 +53,7 @@ namespace VaultCommands
 
                 if (docs.MdiActiveDocument != null)
                 {
-                    oDocument = (Document)Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
+                    oDocument = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
 
                     oDocument.CommandEnded += new CommandEventHandler(OnCommandEnded);
 
@@ -80,8 +80,6 @@ namespace VaultCommands
             // open for editing.
             if (e.Name == "WSCURRENT")
             {
-                var varValue = (string)Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable(e.Name);
-
                 if (IsOpenForEditing() == false)
                 {
                     if (Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument != null)
@@ -281,7 +279,7 @@ namespace VaultCommands
                     {
                         if (Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument != null)
                         {
-                            oDocument = (Document)Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
+                            oDocument = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
                         }
 
                         UpdateUIforVault();
@@ -318,7 +316,6 @@ namespace VaultCommands
                     // Removed again in OnDocumentToBeDestroyed.
                     oDocument.CommandEnded += new CommandEventHandler(OnCommandEnded);
 
-                    VaultRibbon.Initialization init = new VaultRibbon.Initialization();
                     if (IsOpenForEditing() == false)
                     {
                         UpdateUIforVault();
@@ -390,17 +387,17 @@ namespace VaultCommands
                 }
                 // A null active document throws here and is caught, so the ribbon is left
                 // unchanged.
-                Document doc = (Document)Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
-                string str = string.Empty;
-                string str2 = string.Empty;
+                Document doc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
+                string fileName = string.Empty;
+                string folderName = string.Empty;
                 if (!string.IsNullOrWhiteSpace(doc.Name))
                 {
-                    str = Path.GetFileName(doc.Name);
-                    str2 = Path.GetDirectoryName(doc.Name);
+                    fileName = Path.GetFileName(doc.Name);
+                    folderName = Path.GetDirectoryName(doc.Name);
                 }
                 // A name with no directory part, or a blank name, shows the logged-in state
                 // without a vault lookup.
-                if (str2 == "")
+                if (folderName == "")
                 {
                     VaultCommands.VaultCUI("LOGIN");
                     return;
@@ -408,7 +405,7 @@ namespace VaultCommands
                 // Static, so every handler reads the status of the file looked up last. A null
                 // value means the active drawing was not found in the vault, and the edit warnings
                 // then unsubscribe themselves.
-                fileiter = VaultAPI_Interface.AutodeskVault.getFileIteration(str2, str.Trim(), VaultCommands.m_connection);
+                fileiter = VaultAPI_Interface.AutodeskVault.getFileIteration(folderName, fileName.Trim(), VaultCommands.m_connection);
                 if (fileiter == null)
                 {
                     VaultCommands.VaultCUI("LOGIN");
@@ -426,9 +423,9 @@ namespace VaultCommands
                     }
                     else
                     {
-                        FileIteration oFloatestFileIteration = VaultAPI_Interface.AutodeskVault.GetlatestFileIterationOfCurrentOpenRevision(VaultCommands.m_connection, fileiter);
+                        FileIteration latestFileIteration = VaultAPI_Interface.AutodeskVault.GetlatestFileIterationOfCurrentOpenRevision(VaultCommands.m_connection, fileiter);
 
-                        if (oFloatestFileIteration == null)
+                        if (latestFileIteration == null)
                         {
                             VaultCommands.VaultCUI("INVALIDFILE");
                         }
@@ -436,9 +433,9 @@ namespace VaultCommands
                         {
                             // An iteration that is not the latest version shows the old-revision
                             // state.
-                            if (oFloatestFileIteration.IsLatestVersion)
+                            if (latestFileIteration.IsLatestVersion)
                             {
-                                if (oFloatestFileIteration.RevisionInfo.IsTipVersionOfCurrentRevision)
+                                if (latestFileIteration.RevisionInfo.IsTipVersionOfCurrentRevision)
                                 {
                                     if (fileiter.CheckedOutMachine == Environment.MachineName)
                                     {
@@ -446,7 +443,7 @@ namespace VaultCommands
                                     }
                                     else
                                     {
-                                        if (oFloatestFileIteration.IsLocked)
+                                        if (latestFileIteration.IsLocked)
                                         {
                                             VaultCommands.VaultCUI("LOCKED");
                                         }
