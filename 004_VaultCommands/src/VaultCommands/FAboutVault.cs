@@ -50,10 +50,6 @@ namespace VaultCommands
 
             ResManager Rm = new ResManager();
             string Buildnumber, HyDrawVaultVersion, VaultVersion, CopyRightYear;
-            Buildnumber = string.Empty;
-            HyDrawVaultVersion = string.Empty;
-            VaultVersion = string.Empty;
-            CopyRightYear = string.Empty;
 
             ReadVaultVersionXML(out Buildnumber, out HyDrawVaultVersion, out VaultVersion, out CopyRightYear);
 
@@ -119,7 +115,7 @@ namespace VaultCommands
                     {
                         // Scales against the 96 DPI baseline using only the horizontal DPI for
                         // both axes: at 144 DPI, 490 becomes 735.
-                        double dX = (double)graphics.DpiX / (double)96;
+                        double dX = (double)graphics.DpiX / 96;
                         return Convert.ToInt32(Value * dX);
                     }
 				}
